@@ -1,0 +1,13 @@
+Class Application
+
+    ''' <summary>
+    ''' Each read builds a new AssemblyInfo; the debugger steps over the getter.
+    ''' </summary>
+    Friend ReadOnly Property Info As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        <DebuggerHidden()>
+        Get
+            Return New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(System.Reflection.Assembly.GetExecutingAssembly())
+        End Get
+    End Property
+
+End Class
