@@ -78,7 +78,7 @@ Module ImportExport
                 ' Each caption lasts half a second per word and at least one second. For example,
                 ' five words at a start of 10 give an end of 12.5, and a single word gives an end
                 ' of start plus 1 rather than plus 0.5.
-                captions(i).EndTime = captions(i).StartTime + Math.Max(Regex.Matches(captions(i).Text, "\w+").Count * 0.5, 1)
+                captions(i).EndTime = captions(i).StartTime + Math.Max(Regex.Matches(captions(i).Content, "\w+").Count * 0.5, 1)
             Next
             'Избегаем наложения в последующих действиях
             For i = 0 To captions.Count - 2
@@ -116,10 +116,10 @@ Module ImportExport
                             ' colons. A piece without any colon makes Substring throw.
                             Dim cstart = c.Substring(0, c.IndexOf(":"))
                             Dim ctext = c.Substring(c.IndexOf(":") + 1)
-                            captions.Add(New Caption With {.Text = ctext, .StartTime = Double.Parse(cstart)})
+                            captions.Add(New Caption With {.Content = ctext, .StartTime = Double.Parse(cstart)})
                         Next
                         Dim unicapt = UnifyCaptions(captions)
-                        parody.Add(unicapt.Select(Function(x) New XElement("caption", New XAttribute("start", x.StartTime.ToString), New XAttribute("end", x.EndTime.ToString), x.Text)))
+                        parody.Add(unicapt.Select(Function(x) New XElement("caption", New XAttribute("start", x.StartTime.ToString), New XAttribute("end", x.EndTime.ToString), x.Content)))
                         ' Import always adds three credit elements, whether or not the columns
                         ' hold data.
                         parody.Add(New XElement("credit", New XAttribute("title", Reader("credits1 title")), Reader("credits1")))

@@ -55,7 +55,7 @@ Public Class MainWindow
                                        ' equals the next start hands over cleanly, and both are
                                        ' never shown at once.
                                        If Captions.Exists(Function(x) Position.TotalSeconds >= x.StartTime AndAlso Position.TotalSeconds < x.EndTime) Then
-                                           Text = Captions.First(Function(x) Position.TotalSeconds >= x.StartTime AndAlso Position.TotalSeconds < x.EndTime).Caption
+                                           Text = Captions.First(Function(x) Position.TotalSeconds >= x.StartTime AndAlso Position.TotalSeconds < x.EndTime).Content
                                        Else
                                            Text = ""
                                        End If
@@ -72,9 +72,9 @@ Public Class MainWindow
 
             ' Save writes back through the index captured at double-click and then re-sorts.
             ' Delete removes the ListBox item by index but removes the caption by reference.
-            Dim Window As New EditWindow(Selected.Caption, Selected.StartTime, Sub(Ca, T)
+            Dim Window As New EditWindow(Selected.Content, Selected.StartTime, Sub(Ca, T)
                                                                                    SyncLock Captions
-                                                                                       Captions(index).Caption = Ca.ToString
+                                                                                       Captions(index).Content = Ca.ToString
                                                                                        Captions(index).StartTime = T
                                                                                        UnifyCaptions()
                                                                                    End SyncLock
@@ -89,7 +89,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub AddCaption(cap As String, starttime As Double, duration As Double)
-        Dim NewCaption As New Caption With {.Caption = cap, .StartTime = starttime, .EndTime = starttime + duration}
+        Dim NewCaption As New Caption With {.Content = cap, .StartTime = starttime, .EndTime = starttime + duration}
         SyncLock Captions
             Captions.Add(NewCaption)
             UnifyCaptions()
@@ -106,7 +106,7 @@ Public Class MainWindow
     Private Sub UnifyCaptions()
         Captions.Sort()
         For p = 0 To Captions.Count - 1
-            Captions(p).EndTime = Captions(p).StartTime + Math.Max(Regex.Matches(Captions(p).Caption, "\w+").Count * 0.5, 1)
+            Captions(p).EndTime = Captions(p).StartTime + Math.Max(Regex.Matches(Captions(p).Content, "\w+").Count * 0.5, 1)
         Next
         For p = 0 To Captions.Count - 2
             If Captions(p).EndTime > Captions(p + 1).StartTime Then
@@ -292,7 +292,7 @@ Public Class MainWindow
 
         SyncLock Captions
             For Each C In Captions
-                Script.Add(New XElement("caption", New XAttribute("start", C.StartTime), New XAttribute("end", C.EndTime), C.Caption))
+                Script.Add(New XElement("caption", New XAttribute("start", C.StartTime), New XAttribute("end", C.EndTime), C.Content))
             Next
         End SyncLock
 
@@ -388,7 +388,7 @@ Public Class MainWindow
             Captions.Clear()
             Captions.AddRange(Source.Element("parody").Elements("caption").Select(Function(s)
                                                                                       Return New Caption With {
-                                                                                          .Caption = s.Value.ToString(),
+                                                                                          .Content = s.Value.ToString(),
                                                                                           .StartTime = Double.Parse(s.Attribute("start").Value.ToString()),
                                                                                           .EndTime = Double.Parse(s.Attribute("end").Value.ToString())
                                                                                       }

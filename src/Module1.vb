@@ -26,7 +26,7 @@ Module Module1
         RateSize(RenderedVideo, Video, Rate, Width, Height, Duration, AudioRate, AudioChannels)
 
         ' Length in frames is rate times seconds, so 10 s at 25 fps is 250.
-        Dim VideoMovie As ScriptWriter.Movie = New ScriptWriter.Video(Video, Rate, Rate * Duration.TotalSeconds)
+        Dim VideoMovie As ScriptWriter.Base = New ScriptWriter.Video(Video, Rate, Rate * Duration.TotalSeconds)
         Dim MetaTitle = Content.Element("parody").Element("meta").Element("title").Value.ToString
         ' The title card lasts three seconds of frames, or zero when there is no title, so at 25
         ' fps it is 75 frames. Captions are offset by this value.
