@@ -7,8 +7,8 @@ Public Class TextTests
         Dim Font As New Font("Arial Bold", 40, FontStyle.Bold)
         Dim Format As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Far}
         Dim Pen As New Pen(Color.Black, 3)
-        Dim Container As New RectangleF(0, 168, 320, 44)
-        Dim Input = "a caption too big for its band"
+        Dim Container As New RectangleF(0, 168, 320, 30)
+        Dim Input = "hello"
         Assert.True(Text.CreatePath(Input, Font, Format, Container.Width).GetBounds(New Matrix(), Pen).Height >= Container.Height - Pen.Width)
 
         Dim Shape = Text.CreatePath(Input, Font, Format, Container, Pen)
