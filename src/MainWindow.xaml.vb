@@ -70,19 +70,20 @@ Public Class MainWindow
         If index > -1 Then
             Dim Selected As Caption = CaptionsList.Items(index)
 
-            ' Save writes back through the index captured at double-click and then re-sorts.
-            ' Delete removes the ListBox item by index but removes the caption by reference.
+            ' Save writes back through the caption captured at double-click and then re-sorts.
+            ' Delete removes both the ListBox item and the caption by reference.
             Dim Window As New EditWindow(Selected.Content, Selected.StartTime, Sub(Ca, T)
                                                                                    SyncLock Captions
-                                                                                       Captions(index).Content = Ca.ToString
-                                                                                       Captions(index).StartTime = T
+                                                                                       Selected.Content = Ca.ToString
+                                                                                       Selected.StartTime = T
                                                                                        UnifyCaptions()
                                                                                    End SyncLock
                                                                                End Sub, Sub()
-                                                                                            CaptionsList.Items.RemoveAt(index)
+                                                                                            CaptionsList.Items.Remove(Selected)
                                                                                             SyncLock Captions
                                                                                                 Captions.Remove(Selected)
                                                                                             End SyncLock
+                                                                                            ResetChanges()
                                                                                         End Sub)
             Window.Show()
         End If
@@ -240,7 +241,9 @@ Public Class MainWindow
             ' closing it does not wait for the thread. Export reads each control through its
             ' Dispatcher, which is why it can be called from here.
             Dim Renderer As New Thread(Sub()
-                                           Module1.Render(RenderedVideo, Export(), Me, UseHardware)
+                                           Dim Content As XDocument = Export()
+                                           Content.Element("parody").Attribute("output").Value = OutputFile
+                                           Module1.Render(RenderedVideo, Content, Me, UseHardware)
                                            ' Once the render returns, the output file is loaded
                                            ' into the right-hand player.
                                            If ReadyPreview Then PreviewLoad(OutputFile)
@@ -389,8 +392,8 @@ Public Class MainWindow
             Captions.AddRange(Source.Element("parody").Elements("caption").Select(Function(s)
                                                                                       Return New Caption With {
                                                                                           .Content = s.Value.ToString(),
-                                                                                          .StartTime = Double.Parse(s.Attribute("start").Value.ToString()),
-                                                                                          .EndTime = Double.Parse(s.Attribute("end").Value.ToString())
+                                                                                          .StartTime = Double.Parse(s.Attribute("start").Value.ToString(), CultureInfo.InvariantCulture),
+                                                                                          .EndTime = Double.Parse(s.Attribute("end").Value.ToString(), CultureInfo.InvariantCulture)
                                                                                       }
                                                                                   End Function).ToArray())
 
@@ -399,7 +402,10 @@ Public Class MainWindow
         Dim TheBox As XElement() = Source.Element("parody").Elements("credit").ToArray
 
         ' Credits are matched by position. When a template has fewer than three credits, or a
-        ' credit has no title attribute, the matching boxes keep their previous text.
+        ' credit has no title attribute, the matching boxes are left empty.
+        For Each Box In {Credit1, Credit2, Credit3, CreditTitle1, CreditTitle2, CreditTitle3}
+            Box.Dispatcher.Invoke(Sub() Box.Text = "")
+        Next
         If TheBox.Count >= 1 Then
             Credit1.Dispatcher.Invoke(Sub()
                                           Credit1.Text = TheBox(0).Value

@@ -64,8 +64,8 @@ Module Module1
             ' Caption times in the script are seconds into the source. They become frame numbers
             ' and are shifted past the title card. For example, start="2" at 25 fps with a title
             ' gives 50 + 75 = 125.
-            Dim StartTime As Long = CLng(Double.Parse(Caption.Attribute("start").Value) * Rate) + CreditTime
-            Dim EndTime As Long = CLng(Double.Parse(Caption.Attribute("end").Value) * Rate) + CreditTime
+            Dim StartTime As Long = CLng(Double.Parse(Caption.Attribute("start").Value, CultureInfo.InvariantCulture) * Rate) + CreditTime
+            Dim EndTime As Long = CLng(Double.Parse(Caption.Attribute("end").Value, CultureInfo.InvariantCulture) * Rate) + CreditTime
             VideoMovie = New ScriptWriter.Text(VideoMovie, Caption.Value, CaptionsFont, CaptionsFormat,
                                                CaptionsPen, Brushes.White,
                                                0.75,
@@ -149,12 +149,12 @@ Module Module1
                 patterns += 1
             End If
             If Regex.IsMatch(line, "Video:.*\,\s*(?<rate>[\d\.]+)\s+tbr") Then
-                Rate = Double.Parse(Regex.Match(line, "Video\:.*\,\s*(?<rate>[\d\.]+)\s+tbr").Groups.Item("rate").ToString)
+                Rate = Double.Parse(Regex.Match(line, "Video\:.*\,\s*(?<rate>[\d\.]+)\s+tbr").Groups.Item("rate").ToString, CultureInfo.InvariantCulture)
                 patterns += 1
             End If
             ' This is checked after tbr, so an fps value on the same line overrides the tbr rate.
             If Regex.IsMatch(line, "Video:.*\,\s*(?<rate>\d+)\s+fps") Then
-                Rate = Double.Parse(Regex.Match(line, "Video\:.*\,\s*(?<rate>[\d\.]+)\s+fps").Groups.Item("rate").ToString)
+                Rate = Double.Parse(Regex.Match(line, "Video\:.*\,\s*(?<rate>[\d\.]+)\s+fps").Groups.Item("rate").ToString, CultureInfo.InvariantCulture)
                 patterns += 1
             End If
             If Regex.IsMatch(line, "Audio:.*\,\s*(?<rate>\d+)\s*hz", RegexOptions.IgnoreCase) Then
@@ -162,7 +162,7 @@ Module Module1
                 patterns += 1
             End If
             ' An explicit "N channels" count takes priority. Otherwise the layout name decides,
-            ' with 5.1 mapped to 5 and 7.1 mapped to 7.
+            ' with 5.1 mapped to 6 and 7.1 mapped to 8.
             If Regex.IsMatch(line, "Audio\:.*(?<channels>\d+)\s+channel", RegexOptions.IgnoreCase) Then
                 AudioChannels = Integer.Parse(Regex.Match(line, "Audio\:.*(?<channels>\d+)\s+channel", RegexOptions.IgnoreCase).Groups.Item("channels").Value.ToString)
                 patterns += 1
@@ -174,10 +174,10 @@ Module Module1
                     AudioChannels = 2
                     patterns += 1
                 ElseIf Regex.IsMatch(line, "Audio\:.*5.1") Then
-                    AudioChannels = 5
+                    AudioChannels = 6
                     patterns += 1
                 ElseIf Regex.IsMatch(line, "Audio\:.*7.1") Then
-                    AudioChannels = 7
+                    AudioChannels = 8
                     patterns += 1
                 End If
             End If

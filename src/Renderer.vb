@@ -74,6 +74,7 @@ Public Class Renderer
             PipeName = Guid.NewGuid.ToString("n")
             Try
                 Dim item As New NamedPipeServerStream(PipeName, PipeDirection.Out)
+                item.Dispose()
             Catch ex As Exception
                 Continue Do
             End Try
@@ -91,9 +92,9 @@ Public Class Renderer
                 If hw Then
                     ' {0} forces the output rate to source.FPS, {2} inserts audio_args, and -y
                     ' overwrites an existing output file.
-                    ffmpeg.StartInfo.Arguments = String.Format("-hwaccel cuda -f avisynth  -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec h264_nvenc -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString, filename, audio_args)
+                    ffmpeg.StartInfo.Arguments = String.Format("-hwaccel cuda -f avisynth  -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec h264_nvenc -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString(CultureInfo.InvariantCulture), filename, audio_args)
                 Else
-                    ffmpeg.StartInfo.Arguments = String.Format("-f avisynth -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec libx264 -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString, filename, audio_args)
+                    ffmpeg.StartInfo.Arguments = String.Format("-f avisynth -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec libx264 -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString(CultureInfo.InvariantCulture), filename, audio_args)
                 End If
         End Select
 
@@ -101,13 +102,14 @@ Public Class Renderer
         ' the pipe buffer fills.
         ffmpeg.Start()
 
-        ' Polls every 100 ms and kills ffmpeg once Cancel sets Running to 0.
+        ' Polls every 100 ms and kills ffmpeg once Cancel sets Running to 0, and stops once ffmpeg
+        ' has exited.
         Dim monitor As New Thread(
             Sub()
-                Do While Interlocked.Read(Running) = 1
+                Do While Interlocked.Read(Running) = 1 AndAlso Not ffmpeg.HasExited
                     Thread.Sleep(100)
                 Loop
-                ffmpeg.Kill
+                If Not ffmpeg.HasExited Then ffmpeg.Kill
             End Sub)
 
         monitor.IsBackground = True

@@ -68,8 +68,12 @@ Module Text
             g.DrawPath(Out, Source)
             g.FillPath(Fill, Source)
         End Using
+        Out.Dispose()
+        Source.Dispose()
 
-        Return Text.Scale(result, Scale)
+        Using result
+            Return Text.Scale(result, Scale)
+        End Using
     End Function
 
     Function CreatePath(ByVal input As String, ByVal Font As Font, ByVal Format As StringFormat, ByVal Width As Single) As GraphicsPath
@@ -171,7 +175,7 @@ Module Text
 
                 output.CopyTo(current, 0)
             Else
-                current.Initialize()
+                Array.Clear(current, 0, current.Length)
             End If
 
             If l > 0 Then

@@ -25,7 +25,7 @@ Public Class ScriptWriterTests
         Assert.Equal(50L, Captioned.Frames)
         Assert.Equal(25.0, Captioned.FPS)
         Dim Pad = "BlankClip\(audio_rate=0, [^)]*, length=10, fps=25, fps_denominator=1\)\.ConvertToRGB32"
-        Dim Still = "AssumeFPS\(ImageSource\(""(?<png>[^""]+)"", pixel_type=""rgb32"", end=30\), 25\)"
+        Dim Still = "AssumeFPS\(ImageSource\(""(?<png>[^""]+)"", pixel_type=""rgb32"", end=29\), 25\)"
         Dim Layer = $"{Pad} \+ {Still} \+ {Pad},""add"", 255, -?\d+, -?\d+\)"
         Dim Match = Regex.Match(Captioned.Script, "^Layer\(Layer\(" & Regex.Escape(Video.Script) & "," & Layer & "," & Layer & "$")
         Assert.True(Match.Success, Captioned.Script)
@@ -35,6 +35,20 @@ Public Class ScriptWriterTests
             End Using
         Next
         Assert.Equal(2, Match.Groups("png").Captures.Count)
+    End Sub
+
+    <Fact>
+    Sub ScriptWritesAFractionalRateWithADecimalPoint()
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim Captioned = RenderCaption(New ScriptWriter.Video(Clip.Make("30000/1001"), 29.97, 59), 320, 240, 10, 40)
+
+            Assert.Matches("^Layer\(Layer\(AssumeFPS\(AudioDub\(.*\)\.ConvertToRGB32, 29\.97\),", Captioned.Script)
+            Assert.Equal(2, Regex.Matches(Captioned.Script, "AssumeFPS\(ImageSource\([^)]*\), 29\.97\)").Count)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>

@@ -136,7 +136,7 @@ Public Class Video
         If Not File.Exists(Filename) Then
             Throw New Exception(String.Format("Could not find file ""{0}""", Filename))
         End If
-        content = String.Format("AssumeFPS(AudioDub(FFVideoSource(""{0}"",seekmode=1, threads=1), FFAudioSource(""{0}"")).ConvertToRGB32, {1})", Filename, VideoRate, Length)
+        content = String.Format(CultureInfo.InvariantCulture, "AssumeFPS(AudioDub(FFVideoSource(""{0}"",seekmode=1, threads=1), FFAudioSource(""{0}"")).ConvertToRGB32, {1})", Filename, VideoRate, Length)
         l = Length
         f = VideoRate
     End Sub
@@ -345,11 +345,11 @@ Public Class Image
 
     Public Sub New(Image As Drawing.Bitmap, Duration As Long, FPS As Double)
         ' The bitmap goes to a temporary PNG held by t; AssumeFPS sets the rate ImageSource's
-        ' default would otherwise give.
+        ' default would otherwise give. ImageSource's end is the last frame, so it is Duration - 1.
         t = New TemporaryFile("png")
         Image.Save(t.Filename)
         Dim Filename As String = t.Filename
-        s = String.Format("AssumeFPS(ImageSource(""{0}"", pixel_type=""rgb32"", end={2}), {1})", Filename, FPS, Duration)
+        s = String.Format(CultureInfo.InvariantCulture, "AssumeFPS(ImageSource(""{0}"", pixel_type=""rgb32"", end={2}), {1})", Filename, FPS, Duration - 1)
         l = Duration
         f = FPS
     End Sub
@@ -358,7 +358,7 @@ Public Class Image
         If Not File.Exists(Filename) Then
             Throw New Exception("Could not find file """ & Filename & """")
         End If
-        s = String.Format("ImageSource(""{0}"", pixel_type=""rgb32"", fps={1}, end={2})", Filename, FPS, Duration)
+        s = String.Format(CultureInfo.InvariantCulture, "ImageSource(""{0}"", pixel_type=""rgb32"", fps={1}, end={2})", Filename, FPS, Duration - 1)
         l = Duration
         f = FPS
     End Sub
