@@ -138,7 +138,7 @@ Public Class MainWindow
         End If
     End Sub
 
-    Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles LoadButton.Click
+    Private Sub LoadButton_Click(sender As Object, e As RoutedEventArgs) Handles LoadButton.Click
         Dim openFileDialog As New Microsoft.Win32.OpenFileDialog() With {
             .Filter = "Video Files (*.wmv,*.mpeg,*.mpg,*.avi,*.mkv,*.mov,*.mp4,*.mpeg4,*.webm)|*.wmv;*.mpeg;*.mpg;*.avi;*.mkv;*.mov;*.mp4;*.mpeg4;*.webm",
             .Multiselect = False,
@@ -240,7 +240,7 @@ Public Class MainWindow
             ' Rendering runs on a background STA thread, so the window stays responsive and
             ' closing it does not wait for the thread. Export reads each control through its
             ' Dispatcher, which is why it can be called from here.
-            Dim Renderer As New Thread(Sub()
+            Dim RenderThread As New Thread(Sub()
                                            Dim Content As XDocument = Export()
                                            Content.Element("parody").Attribute("output").Value = OutputFile
                                            Module1.Render(RenderedVideo, Content, Me, UseHardware)
@@ -248,9 +248,9 @@ Public Class MainWindow
                                            ' into the right-hand player.
                                            If ReadyPreview Then PreviewLoad(OutputFile)
                                        End Sub) With {.IsBackground = True}
-            Renderer.SetApartmentState(ApartmentState.STA)
+            RenderThread.SetApartmentState(ApartmentState.STA)
 
-            Renderer.Start()
+            RenderThread.Start()
         End If
     End Sub
 
@@ -399,40 +399,40 @@ Public Class MainWindow
 
         End SyncLock
 
-        Dim TheBox As XElement() = Source.Element("parody").Elements("credit").ToArray
+        Dim Credits As XElement() = Source.Element("parody").Elements("credit").ToArray
 
         ' Credits are matched by position. When a template has fewer than three credits, or a
         ' credit has no title attribute, the matching boxes are left empty.
         For Each Box In {Credit1, Credit2, Credit3, CreditTitle1, CreditTitle2, CreditTitle3}
             Box.Dispatcher.Invoke(Sub() Box.Text = "")
         Next
-        If TheBox.Count >= 1 Then
+        If Credits.Count >= 1 Then
             Credit1.Dispatcher.Invoke(Sub()
-                                          Credit1.Text = TheBox(0).Value
+                                          Credit1.Text = Credits(0).Value
                                       End Sub)
-            If TheBox(0).Attribute("title") IsNot Nothing Then
+            If Credits(0).Attribute("title") IsNot Nothing Then
                 CreditTitle1.Dispatcher.Invoke(Sub()
-                                                   CreditTitle1.Text = TheBox(0).Attribute("title").Value
+                                                   CreditTitle1.Text = Credits(0).Attribute("title").Value
                                                End Sub)
             End If
         End If
-        If TheBox.Count >= 2 Then
+        If Credits.Count >= 2 Then
             Credit2.Dispatcher.Invoke(Sub()
-                                          Credit2.Text = TheBox(1).Value
+                                          Credit2.Text = Credits(1).Value
                                       End Sub)
-            If TheBox(1).Attribute("title") IsNot Nothing Then
+            If Credits(1).Attribute("title") IsNot Nothing Then
                 CreditTitle1.Dispatcher.Invoke(Sub()
-                                                   CreditTitle2.Text = TheBox(1).Attribute("title").Value
+                                                   CreditTitle2.Text = Credits(1).Attribute("title").Value
                                                End Sub)
             End If
         End If
-        If TheBox.Count >= 3 Then
+        If Credits.Count >= 3 Then
             Credit3.Dispatcher.Invoke(Sub()
-                                          Credit3.Text = TheBox(2).Value
+                                          Credit3.Text = Credits(2).Value
                                       End Sub)
-            If TheBox(2).Attribute("title") IsNot Nothing Then
+            If Credits(2).Attribute("title") IsNot Nothing Then
                 CreditTitle1.Dispatcher.Invoke(Sub()
-                                                   CreditTitle3.Text = TheBox(2).Attribute("title").Value
+                                                   CreditTitle3.Text = Credits(2).Attribute("title").Value
                                                End Sub)
             End If
         End If

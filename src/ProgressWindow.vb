@@ -6,7 +6,7 @@ Public Class ProgressWindow
     Inherits Window
 
     Private CancelAction As Action
-    Private DoNotClose As Int64 = 0
+    Private DoNotCancel As Int64 = 0
 
     Public Sub New(OnCancel As Action, Own As Window)
 
@@ -23,7 +23,7 @@ Public Class ProgressWindow
 
     Public Sub Completed()
         ' Set before closing so the Closed handler skips the cancel action on normal completion.
-        Interlocked.Exchange(DoNotClose, 1)
+        Interlocked.Exchange(DoNotCancel, 1)
         Me.Dispatcher.Invoke(Sub() Me.Close())
     End Sub
 
@@ -35,7 +35,7 @@ Public Class ProgressWindow
     ''' Every other close, including the Cancel button and the title bar, runs the cancel action.
     ''' </summary>
     Private Sub ProgressWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        If Interlocked.Read(DoNotClose) = 0 Then
+        If Interlocked.Read(DoNotCancel) = 0 Then
             CancelAction.Invoke
         End If
     End Sub

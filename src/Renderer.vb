@@ -15,9 +15,9 @@ Imports System.Reflection
 Public Class Renderer
 
     Private ffmpeg As Process = Nothing
-    Private fo As String
-    Private s As ScriptWriter.Base
-    Private fi As String
+    Private OutputFormat As String
+    Private Movie As ScriptWriter.Base
+    Private OutputFilename As String
     Private progressWin As ProgressWindow
     Private hw As Boolean
 
@@ -28,13 +28,13 @@ Public Class Renderer
         Select Case Format.ToLower
             Case "mp4"
         End Select
-        fo = Format
-        fi = Filename
-        s = Source
+        OutputFormat = Format
+        OutputFilename = Filename
+        Movie = Source
     End Sub
 
     Private Sub Render(Pr As ProgressWindow)
-        Dump(fo, s, fi, Pr)
+        Dump(OutputFormat, Movie, OutputFilename, Pr)
     End Sub
 
     Private Sub Dump(Format As String, source As ScriptWriter.Base, filename As String, Progress As ProgressWindow)
@@ -88,13 +88,13 @@ Public Class Renderer
                     Throw New Exception("mp4 format doesn't output to a stream, please provide a filename")
                 End If
 
-                Dim audio_args As String = "-rc vbr -cq 24 -qmin 24 -qmax 24"
+                Dim quality_args As String = "-rc vbr -cq 24 -qmin 24 -qmax 24"
                 If hw Then
-                    ' {0} forces the output rate to source.FPS, {2} inserts audio_args, and -y
+                    ' {0} forces the output rate to source.FPS, {2} inserts quality_args, and -y
                     ' overwrites an existing output file.
-                    ffmpeg.StartInfo.Arguments = String.Format("-hwaccel cuda -f avisynth  -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec h264_nvenc -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString(CultureInfo.InvariantCulture), filename, audio_args)
+                    ffmpeg.StartInfo.Arguments = String.Format("-hwaccel cuda -f avisynth  -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec h264_nvenc -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString(CultureInfo.InvariantCulture), filename, quality_args)
                 Else
-                    ffmpeg.StartInfo.Arguments = String.Format("-f avisynth -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec libx264 -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString(CultureInfo.InvariantCulture), filename, audio_args)
+                    ffmpeg.StartInfo.Arguments = String.Format("-f avisynth -i """ & ScriptFile.Filename & """ -acodec aac -ab 192k -ar 44100 -vcodec libx264 -profile:v main {0} {2} -f mp4 -y ""{1}""", "-r " & source.FPS.ToString(CultureInfo.InvariantCulture), filename, quality_args)
                 End If
         End Select
 
@@ -118,11 +118,10 @@ Public Class Renderer
                                            Do While Not ffmpeg.StandardError.EndOfStream
                                                Dim line As String = ffmpeg.StandardError.ReadLine()
                                                If Regex.IsMatch(line, "^\s*frame\s*\=\s*(?<frame>\d+)") Then
-                                                   Dim numb As Long = Long.Parse(Regex.Match(line, "^\s*frame\s*\=\s*(?<frame>\d+)").Groups("frame").Value)
+                                                   Dim Frame As Long = Long.Parse(Regex.Match(line, "^\s*frame\s*\=\s*(?<frame>\d+)").Groups("frame").Value)
                                                    ' ffmpeg reports "frame= N" lines; 150 of 600 frames
                                                    ' gives 0.25, shown as 25.
-                                                   Dim ff = numb / source.Frames
-                                                   Progress.Update(ff)
+                                                   Progress.Update(Frame / source.Frames)
                                                End If
                                            Loop
                                            ffmpeg.StandardError.Close()

@@ -44,12 +44,12 @@ Module Text
 
 
         Bounds = Source.GetBounds(New Matrix(1, 0, 0, 1, 0, 0), Out)
-        Dim TRX As Single = Math.Floor(Bounds.Left)
-        Dim [TRY] As Single = Math.Floor(Bounds.Top)
+        Dim TLX As Single = Math.Floor(Bounds.Left)
+        Dim TLY As Single = Math.Floor(Bounds.Top)
         Dim BRX As Single = Math.Ceiling(Bounds.Right)
         Dim BRY As Single = Math.Ceiling(Bounds.Bottom)
 
-        Dim Target As New Rectangle(TRX, [TRY], CInt(BRX) - CInt(TRX), CInt(BRY) - CInt([TRY]))
+        Dim Target As New Rectangle(TLX, TLY, CInt(BRX) - CInt(TLX), CInt(BRY) - CInt(TLY))
 
         ' Rounding up to a multiple of Scale, plus one step, keeps the shrink exact: width 101 at
         ' Scale 4 gives 108, then 27.
