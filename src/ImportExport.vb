@@ -31,7 +31,7 @@ Module ImportExport
                 ' the column order of the insert.
                 comm.Parameters.AddRange(Enumerable.Range(0, 12).Select(Function(x) New OleDbParameter).ToArray)
                 For Each t In Templates
-                    comm.Parameters(0).Value = t.Element("parody").Attribute("source").Value.ToString
+                    comm.Parameters(0).Value = t.Element("parody").Attribute("source").Value
                     ' If there is no output attribute, the output becomes the source name plus ".mp4".
                     comm.Parameters(1).Value = If(t.Element("parody").Attribute("output") IsNot Nothing, t.Element("parody").Attribute("output").Value, comm.Parameters(0).Value + ".mp4")
                     ' With no caption elements the column is stored as NULL.
@@ -61,8 +61,8 @@ Module ImportExport
                         comm.Parameters(7).Value = DBNull.Value
                         comm.Parameters(8).Value = DBNull.Value
                     End If
-                    comm.Parameters(9).Value = t.Element("parody").Element("meta").Element("title").Value.ToString
-                    comm.Parameters(10).Value = t.Element("parody").Attribute("name").Value.ToString
+                    comm.Parameters(9).Value = t.Element("parody").Element("meta").Element("title").Value
+                    comm.Parameters(10).Value = t.Element("parody").Attribute("name").Value
                     comm.Parameters(11).Value = DBNull.Value
                     comm.ExecuteNonQuery()
                 Next

@@ -31,7 +31,6 @@ Public Class MainWindow
 
     Public Sub New()
         AddHandler Timer.Tick, Sub()
-                                   Dim CurrentTime As Date = Date.Now
                                    Dim Position As TimeSpan = player.Position
                                    Dim CurrentTicks As Long = Position.Ticks
                                    ' The flag stops Seek from treating this programmatic slider
@@ -41,7 +40,7 @@ Public Class MainWindow
                                    Seeker.Value = CurrentTicks
                                    Interlocked.Exchange(DoNotUpdate, 0)
                                    Clock.Content = TimeSpan.FromTicks(CurrentTicks).ToString
-                                   Clock2.Content = TimeSpan.FromTicks(replayer.Position.Ticks)
+                                   Clock2.Content = replayer.Position
                                    Interlocked.Exchange(DoNotUpdate2, 1)
                                    Seeker2.Value = replayer.Position.Ticks
                                    Interlocked.Exchange(DoNotUpdate2, 0)
@@ -74,7 +73,7 @@ Public Class MainWindow
             ' Delete removes both the ListBox item and the caption by reference.
             Dim Window As New EditWindow(Selected.Content, Selected.StartTime, Sub(Ca, T)
                                                                                    SyncLock Captions
-                                                                                       Selected.Content = Ca.ToString
+                                                                                       Selected.Content = Ca
                                                                                        Selected.StartTime = T
                                                                                        UnifyCaptions()
                                                                                    End SyncLock
@@ -290,7 +289,7 @@ Public Class MainWindow
         Parody.Add(Script)
 
         MovieTitle.Dispatcher.Invoke(Sub()
-                                         Script.Add(New XElement("meta", New XElement("title", MovieTitle.Text.ToString)))
+                                         Script.Add(New XElement("meta", New XElement("title", MovieTitle.Text)))
                                      End Sub)
 
         SyncLock Captions
@@ -381,7 +380,7 @@ Public Class MainWindow
     Private Sub Import(Source As XDocument)
         ' The template must have a parody element with a source attribute. Output is optional,
         ' because templates from CreateNewTemplate have none.
-        Dim FileSource As String = Source.Element("parody").Attribute("source").Value.ToString
+        Dim FileSource As String = Source.Element("parody").Attribute("source").Value
         LoadVideo(FileSource)
         Output.Dispatcher.Invoke(Sub()
                                      Output.Text = If(Source.Element("parody").Attribute("output") IsNot Nothing AndAlso Source.Element("parody").Attribute("output").Value <> "", Source.Element("parody").Attribute("output").Value, "")
@@ -391,9 +390,9 @@ Public Class MainWindow
             Captions.Clear()
             Captions.AddRange(Source.Element("parody").Elements("caption").Select(Function(s)
                                                                                       Return New Caption With {
-                                                                                          .Content = s.Value.ToString(),
-                                                                                          .StartTime = Double.Parse(s.Attribute("start").Value.ToString(), CultureInfo.InvariantCulture),
-                                                                                          .EndTime = Double.Parse(s.Attribute("end").Value.ToString(), CultureInfo.InvariantCulture)
+                                                                                          .Content = s.Value,
+                                                                                          .StartTime = Double.Parse(s.Attribute("start").Value, CultureInfo.InvariantCulture),
+                                                                                          .EndTime = Double.Parse(s.Attribute("end").Value, CultureInfo.InvariantCulture)
                                                                                       }
                                                                                   End Function).ToArray())
 
@@ -421,7 +420,7 @@ Public Class MainWindow
                                           Credit2.Text = Credits(1).Value
                                       End Sub)
             If Credits(1).Attribute("title") IsNot Nothing Then
-                CreditTitle1.Dispatcher.Invoke(Sub()
+                CreditTitle2.Dispatcher.Invoke(Sub()
                                                    CreditTitle2.Text = Credits(1).Attribute("title").Value
                                                End Sub)
             End If
@@ -431,7 +430,7 @@ Public Class MainWindow
                                           Credit3.Text = Credits(2).Value
                                       End Sub)
             If Credits(2).Attribute("title") IsNot Nothing Then
-                CreditTitle1.Dispatcher.Invoke(Sub()
+                CreditTitle3.Dispatcher.Invoke(Sub()
                                                    CreditTitle3.Text = Credits(2).Attribute("title").Value
                                                End Sub)
             End If
@@ -441,7 +440,7 @@ Public Class MainWindow
                                          ' This expects meta/title to exist, which both Export and
                                          ' CreateNewTemplate provide.
                                          If Source.Element("parody").Element("meta").Element("title").Value <> "" Then
-                                             MovieTitle.Text = Source.Element("parody").Element("meta").Element("title").Value.ToString
+                                             MovieTitle.Text = Source.Element("parody").Element("meta").Element("title").Value
                                          Else
                                              MovieTitle.Text = ""
                                          End If

@@ -13,8 +13,8 @@ Module Module1
     Sub Render(ByRef RenderedVideo As Integer, Content As XDocument, MainWindow As Window, UseHardwareRender As Boolean)
         ' The source is resolved to a full path against the current directory. The output path is
         ' used as written.
-        Dim Video As String = New FileInfo(Content.Element("parody").Attribute("source").Value.ToString).FullName
-        Dim Output As String = Content.Element("parody").Attribute("output").Value.ToString
+        Dim Video As String = New FileInfo(Content.Element("parody").Attribute("source").Value).FullName
+        Dim Output As String = Content.Element("parody").Attribute("output").Value
 
         Dim Rate As Double
         Dim Width As Integer
@@ -27,7 +27,7 @@ Module Module1
 
         ' Length in frames is rate times seconds, so 10 s at 25 fps is 250.
         Dim VideoMovie As ScriptWriter.Base = New ScriptWriter.Video(Video, Rate, Rate * Duration.TotalSeconds)
-        Dim MetaTitle = Content.Element("parody").Element("meta").Element("title").Value.ToString
+        Dim MetaTitle = Content.Element("parody").Element("meta").Element("title").Value
         ' The title card lasts three seconds of frames, or zero when there is no title, so at 25
         ' fps it is 75 frames. Captions are offset by this value.
         Dim CreditTime As Long = If(MetaTitle = "", 0, 3 * Rate)
@@ -103,8 +103,6 @@ Module Module1
             End If
         Next
 
-        Dim ScriptFile As DALNETRA.TemporaryFile = New DALNETRA.TemporaryFile("mp4")
-
         Dim VideoRenderer As Renderer = New Renderer(VideoMovie, Output, "mp4", UseHardwareRender)
         ' Cancelling re-enables the main window and stops the renderer on the main window's
         ' dispatcher thread.
@@ -158,13 +156,13 @@ Module Module1
                 patterns += 1
             End If
             If Regex.IsMatch(line, "Audio:.*\,\s*(?<rate>\d+)\s*hz", RegexOptions.IgnoreCase) Then
-                AudioRate = Double.Parse(Regex.Match(line, "Audio:.*\,\s*(?<rate>\d+)\s*hz", RegexOptions.IgnoreCase).Groups.Item("rate").Value.ToString)
+                AudioRate = Double.Parse(Regex.Match(line, "Audio:.*\,\s*(?<rate>\d+)\s*hz", RegexOptions.IgnoreCase).Groups.Item("rate").Value)
                 patterns += 1
             End If
             ' An explicit "N channels" count takes priority. Otherwise the layout name decides,
             ' with 5.1 mapped to 6 and 7.1 mapped to 8.
             If Regex.IsMatch(line, "Audio\:.*(?<channels>\d+)\s+channel", RegexOptions.IgnoreCase) Then
-                AudioChannels = Integer.Parse(Regex.Match(line, "Audio\:.*(?<channels>\d+)\s+channel", RegexOptions.IgnoreCase).Groups.Item("channels").Value.ToString)
+                AudioChannels = Integer.Parse(Regex.Match(line, "Audio\:.*(?<channels>\d+)\s+channel", RegexOptions.IgnoreCase).Groups.Item("channels").Value)
                 patterns += 1
             Else
                 If Regex.IsMatch(line, "Audio\:.*mono") Then

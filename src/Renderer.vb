@@ -25,9 +25,6 @@ Public Class Renderer
 
     Public Sub New(Source As ScriptWriter.Base, Filename As String, Format As String, UseHardwareRender As Boolean)
         hw = UseHardwareRender
-        Select Case Format.ToLower
-            Case "mp4"
-        End Select
         OutputFormat = Format
         OutputFilename = Filename
         Movie = Source

@@ -348,8 +348,7 @@ Public Class Image
         ' default would otherwise give. ImageSource's end is the last frame, so it is Duration - 1.
         t = New TemporaryFile("png")
         Image.Save(t.Filename)
-        Dim Filename As String = t.Filename
-        s = String.Format(CultureInfo.InvariantCulture, "AssumeFPS(ImageSource(""{0}"", pixel_type=""rgb32"", end={2}), {1})", Filename, FPS, Duration - 1)
+        s = String.Format(CultureInfo.InvariantCulture, "AssumeFPS(ImageSource(""{0}"", pixel_type=""rgb32"", end={2}), {1})", t.Filename, FPS, Duration - 1)
         l = Duration
         f = FPS
     End Sub
