@@ -170,17 +170,17 @@ Public Class MainWindow
                                    End Sub)
     End Sub
 
-    Protected Sub Loader(sender As Object, e As RoutedEventArgs) Handles player.Loaded
+    Protected Sub Player_Loaded(sender As Object, e As RoutedEventArgs) Handles player.Loaded
         player.Position = TimeSpan.Zero
         player.Pause()
     End Sub
 
-    Protected Sub OnLoad(sender As Object, e As RoutedEventArgs) Handles player.MediaOpened
+    Protected Sub Player_MediaOpened(sender As Object, e As RoutedEventArgs) Handles player.MediaOpened
         ' The slider maximum is in ticks, so slider values map straight onto player positions.
         Seeker.Maximum = player.NaturalDuration.TimeSpan.Ticks
     End Sub
 
-    Protected Sub OnLoad2(sender As Object, e As RoutedEventArgs) Handles replayer.MediaOpened
+    Protected Sub Replayer_MediaOpened(sender As Object, e As RoutedEventArgs) Handles replayer.MediaOpened
         Seeker2.Maximum = replayer.NaturalDuration.TimeSpan.Ticks
     End Sub
 
